@@ -81,7 +81,7 @@ Module Create
 			End If
 		End If
 		
-		CreateSilence = "CreateSilence" & szError
+		CreateSilence = "CreateSilence: " & szError
 	End Function
 	
     ''' <summary>

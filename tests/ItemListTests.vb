@@ -3,7 +3,7 @@ Option Strict Off
 ' Issue 2: the start and Item List > Create Item List.
 Public Class ItemListTests
     Private Sub CreateItemList()
-        Ui.Run(Sub() Ui.Main.mnuCreateItemList.PerformClick())
+        Ui.Click(Ui.Main.mnuCreateItemList)
     End Sub
 
     <Fact> Public Sub Start_ShowsMainWindowWithResultsMenuAndReadsSettings()

@@ -36,7 +36,7 @@ Public Class SettingsTests
                        Ui.Settings.LoadSettings(szFile)
                    End Sub)
         Next lRun
-        Ui.Run(Sub() Ui.Main.mnuCreateItemList.PerformClick())
+        Ui.Click(Ui.Main.mnuCreateItemList)
         Assert.Equal(2 * 3 * 2 * 5 * 5 * 2, ItemList.ItemCount)
     End Sub
 

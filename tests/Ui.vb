@@ -54,6 +54,15 @@ Friend Module Ui
         If err IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(err).Throw()
     End Sub
 
+    ' Menu entries or buttons clicked in turn.
+    Public Sub Click(ByVal ParamArray items() As Object)
+        Run(Sub()
+                For Each item As Object In items
+                    item.PerformClick()
+                Next item
+            End Sub)
+    End Sub
+
     ' Steps run in turn, each on ticks until it returns True.
     Public Sub Script(ByVal ParamArray steps() As Func(Of Boolean))
         For Each s As Func(Of Boolean) In steps
