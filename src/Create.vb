@@ -514,7 +514,7 @@ ExitCreateStimSequence:
             Case 0
                 With cstStimulus
                     gstLeft.szStimFile = szStimName
-                    gstLeft.freqPar = gfreqParL
+                    gstLeft.freqPar = gfreqParL.Clone()
                     gstLeft.freqPar(lEl - 1).sBandwidth = sBW
 
                     szError = STIM.NewStimulus(gstLeft)
@@ -552,7 +552,7 @@ ExitCreateStimSequence:
             Case 1
                 With cstStimulus
                     gstRight.szStimFile = szStimName
-                    gstRight.freqPar = gfreqParR
+                    gstRight.freqPar = gfreqParR.Clone()
                     gstRight.freqPar(lEl - 1).sBandwidth = sBW
 
                     szError = STIM.NewStimulus(gstRight)

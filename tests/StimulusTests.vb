@@ -51,6 +51,8 @@ Public Class StimulusTests
         Assert.Equal({"0", "1"}, {ItemList.Item(0, "REP INDEX"), ItemList.Item(1, "REP INDEX")})
         Dim szFiles() As String = Ui.Stimuli(szFile)
         Assert.Equal(8, szFiles.Length)
+        ' the bandwidth goes into the stimulus, not into the electrode's settings
+        Assert.Equal(0.0, gfreqParR(0).sBandwidth)
         Assert.All(szFiles, Sub(f) Assert.Matches("^stim_Fs(0Env0|100Env100)Len125Amp0T#1TI80ROn50ROff50BW20000#[01]_[01]$", f))
         ' the row's noise is drawn before its first file
         Assert.Equal("vecNoise=randn(125000,1);", File.ReadAllLines(StimFile(szFile, "stim_Fs0Env0Len125Amp0T#1TI80ROn50ROff50BW20000#1_0"))(0))
