@@ -30,7 +30,7 @@ Module Output
         szPath = ""
         If Not blnConnected Then Return ""
         szPath = Path.GetFullPath(Path.Combine(gszStimDir, szName))
-        If Not File.Exists(szPath) Then Return "File not found: " & szPath
+        If Not STIM.CheckStimulationFile(szName) Then Return "File not found: " & szPath
         Return ""
     End Function
 

@@ -89,8 +89,8 @@ Public Class frmExp
     Public Sub SetResponseButtons(ByVal lPos() As Integer)
         For i As Integer = 0 To Math.Min(UBound(lPos), UBound(mlPos))
             mlPos(i) = lPos(i)
-            cmdResponse(i).Visible = mlPos(i) >= 0 And mblnVisu
         Next i
+        ShowResponseButtons()
         LayoutScreen()
     End Sub
 
@@ -147,8 +147,13 @@ Public Class frmExp
         For Each c As Label In lblVisu
             c.Visible = blnVisu
         Next c
+        ShowResponseButtons()
+    End Sub
+
+    ' The placed response buttons show with the indicators.
+    Private Sub ShowResponseButtons()
         For i As Integer = 0 To UBound(cmdResponse)
-            cmdResponse(i).Visible = blnVisu And mlPos(i) >= 0
+            cmdResponse(i).Visible = mblnVisu And mlPos(i) >= 0
         Next i
     End Sub
 

@@ -29,16 +29,18 @@ Public Class frmResult
         ResultList.Reset()
     End Sub
 
+    ' Row lRow's cells of ResultList; -1 gives the column names.
+    Private Function Cells(ByVal lRow As Integer) As String()
+        Return Enumerable.Range(0, ResultList.ColCount).Select(Function(i) If(lRow < 0, ResultList.ColName(i), ResultList.Item(lRow, i))).ToArray()
+    End Function
+
     Private Sub frmResult_Load(sender As Object, e As EventArgs) Handles Me.Load
-        For i As Integer = 0 To ResultList.ColCount - 1
-            dgvResult.Columns.Add("col" & i, ResultList.ColName(i))
+        Dim szNames() As String = Cells(-1)
+        For i As Integer = 0 To UBound(szNames)
+            dgvResult.Columns.Add("col" & i, szNames(i))
         Next i
         For lRow As Integer = 0 To ResultList.ItemCount - 1
-            Dim szCells(ResultList.ColCount - 1) As Object
-            For i As Integer = 0 To ResultList.ColCount - 1
-                szCells(i) = ResultList.Item(lRow, i)
-            Next i
-            dgvResult.Rows.Add(szCells)
+            dgvResult.Rows.Add(Cells(lRow))
         Next lRow
     End Sub
 
@@ -51,11 +53,7 @@ Public Class frmResult
         Dim szFile As String = Path.Combine(Path.GetDirectoryName(gszSettingsFile), Path.GetFileNameWithoutExtension(gszSettingsFile) & "_" & PostFix & ".txt")
         Dim szLines As New List(Of String)
         For lRow As Integer = -1 To ResultList.ItemCount - 1
-            Dim szCells(ResultList.ColCount - 1) As String
-            For i As Integer = 0 To ResultList.ColCount - 1
-                szCells(i) = IIf(lRow < 0, ResultList.ColName(i), ResultList.Item(Math.Max(lRow, 0), i))
-            Next i
-            szLines.Add(String.Join(vbTab, szCells))
+            szLines.Add(String.Join(vbTab, Cells(lRow)))
         Next lRow
         Try
             File.WriteAllLines(szFile, szLines)
