@@ -121,12 +121,21 @@ Public Class frmMain
         End Get
     End Property
 
-    ' Each job clears the cancel flag first and shows the item list after.
+    ' Each job clears the cancel flag first and shows the item list after. It runs once the menu's
+    ' Click handler has returned: Mono keeps the menu active until then, and the jobs wait in loops
+    ' that take clicks on Cancel and on the subject's screen. Mono drops an error of a posted call, so
+    ' the job hands it on as an error of the message loop, as a Click handler's would be.
     Private Sub Job(ByVal job As Action)
-        gblnCancel = False
-        SetProgressbar(0)
-        job()
-        RefreshItemList()
+        BeginInvoke(Sub()
+                        Try
+                            gblnCancel = False
+                            SetProgressbar(0)
+                            job()
+                            RefreshItemList()
+                        Catch ex As Exception
+                            Application.OnThreadException(ex)
+                        End Try
+                    End Sub)
     End Sub
 
     Private Sub mnuSettings_Click(sender As Object, e As EventArgs) Handles mnuSettings.Click

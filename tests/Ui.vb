@@ -42,6 +42,7 @@ Friend Module Ui
         mQueue.Add(Sub()
                        Try
                            body()
+                           Application.DoEvents() ' a menu job posted by body runs now
                        Catch ex As Exception
                            err = ex
                        End Try
