@@ -81,6 +81,8 @@ Module Create
 			End If
 		End If
 		
+		STIM.CloseStimulus()
+		frmMain.SetOutputStatus(lCh, 0)
 		CreateSilence = "CreateSilence: " & szError
 	End Function
 	
@@ -212,6 +214,8 @@ Module Create
         Exit Function
 
 CreateStimulusError: 
+        Call STIM.CloseStimulus()
+        frmMain.SetOutputStatus(lCh, 0)
         CreateStimulus = "CreateStimulus: " & szError
     End Function
 	
@@ -485,6 +489,10 @@ ExitCreateStimSequence:
         '-- => convert from samples into sTimeBase
         '-- jitter values are integers
         szError = STIM.Matlab("PPvecL=ItdSyncJitter(" & TStr(lNrOfPulses) & "," & TStr(System.Math.Round(sPP / gstLeft.sTimeBase)) & "," & TStr(System.Math.Round(sJI / gstLeft.sTimeBase)) & ");")
+        If Len(szError) <> 0 Then
+            CreateJitter = szError
+            Exit Function
+        End If
         ' PPvecR is PPvecL rescaled from the left time base into the right one and rounded, so
         ' both ears share one jitter pattern. An interval of 1000 left units, with time bases 1
         ' and 2.5, becomes 400 right units.
@@ -589,6 +597,8 @@ ExitCreateStimSequence:
         Exit Function
 
 CreateStimulusError: 
+        Call STIM.CloseStimulus()
+        frmMain.SetOutputStatus(lCh, 0)
         CreateStimulusNoise = "CreateStimulusNoise: " & szError
     End Function
 End Module

@@ -191,7 +191,7 @@ Module Events
                     varButtons(0) = 6
                     varButtons(1) = 7
                 Case 2, 3
-                    For i As Integer = 0 To UBound(varButtons) - 1
+                    For i As Integer = 0 To UBound(varButtons)
                         varButtons(i) = -1
                     Next i
             End Select
@@ -288,6 +288,13 @@ Module Events
                         If gJI.Length <> gPP.Length Then
                             szError = "Number of Pulse Periods must match the number of Jitter Intervals" & vbCrLf
                         End If
+                    End If
+                    ' Each pulse period uses the amplitudes at the same position.
+                    If gAmpL.Length < gPP.Length Then
+                        szError &= "Number of Amplitudes Left must not be less than the number of Pulse Periods" & vbCrLf
+                    End If
+                    If gAmpR.Length < gPP.Length Then
+                        szError &= "Number of Amplitudes Right must not be less than the number of Pulse Periods" & vbCrLf
                     End If
                     If Len(szError) > 0 Then GoTo createitemlist_exit
 
@@ -480,6 +487,14 @@ Module Events
                     End If
 
                     If Len(szError) > 0 Then GoTo createitemlist_exit
+
+                    ' Each bandwidth uses the amplitudes at the same position.
+                    If gAmpL.Length < gPP.Length Then
+                        szError &= "Number of Amplitudes Left must not be less than the number of bandwidths" & vbCrLf
+                    End If
+                    If gAmpR.Length < gPP.Length Then
+                        szError &= "Number of Amplitudes Right must not be less than the number of bandwidths" & vbCrLf
+                    End If
 
                     'check for valid pulse period / ITDfs relation
 

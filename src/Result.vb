@@ -128,7 +128,7 @@ Module Result
                     ' The first entry whose key fields all match ends the search, with n left at
                     ' that entry. Doubles are compared with =, so two rows share a group only when
                     ' their text parses to the same number.
-                    For n = 0 To UBound(list)
+                    For n = 0 To lNr - 1
                         If (list(n).lTrapLength = curItem.lTrapLength And list(n).sITDfs = curItem.sITDfs And list(n).sPP = curItem.sPP And list(n).sITDenv = curItem.sITDenv) Then
                             ' bNew becomes 1 when an existing group matches. 0 means a new group
                             ' is opened at lNr.
@@ -241,7 +241,7 @@ Module Result
                 curItem.lCorrect = CInt(Val(ItemList.Item(i, "CORRECT")))
                 lItem = 0
                 If lNr > 0 Then
-                    For n = 0 To UBound(list)
+                    For n = 0 To lNr - 1
                         If (list(n).lTrapLength = curItem.lTrapLength And list(n).sITDfs = curItem.sITDfs And list(n).sPP = curItem.sPP And list(n).sITDenv = curItem.sITDenv And list(n).sJI = curItem.sJI And list(n).lTrapNr = curItem.lTrapNr And list(n).sTrapInterval = curItem.sTrapInterval And list(n).sRampOn = curItem.sRampOn And list(n).sRampOff = curItem.sRampOff) Then
                             lItem = 1
                         End If
@@ -400,7 +400,7 @@ Module Result
                 curItem.lCorrect = CInt(Val(ItemList.Item(i, "CORRECT")))
                 lItem = 0
                 If lNr > 0 Then
-                    For n = 0 To UBound(list)
+                    For n = 0 To lNr - 1
                         If (list(n).lTrapLength = curItem.lTrapLength And list(n).sITDfs = curItem.sITDfs And list(n).sPP = curItem.sPP And list(n).sITDenv = curItem.sITDenv And list(n).lTrapNr = curItem.lTrapNr And list(n).sTrapInterval = curItem.sTrapInterval And list(n).sRampOn = curItem.sRampOn And list(n).sRampOff = curItem.sRampOff) Then
                             lItem = 1
                         End If
@@ -556,7 +556,7 @@ Module Result
                 curItem.lCorrect = CInt(Val(ItemList.Item(i, "CORRECT")))
                 lItem = 0
                 If lNr > 0 Then
-                    For n = 0 To UBound(list)
+                    For n = 0 To lNr - 1
                         If (list(n).lTrapLength = curItem.lTrapLength And list(n).sITDfs = curItem.sITDfs And list(n).sPP = curItem.sPP And list(n).sITDenv = curItem.sITDenv And list(n).sJI = curItem.sJI And list(n).lTrapNr = curItem.lTrapNr And list(n).sTrapInterval = curItem.sTrapInterval And list(n).sRampOn = curItem.sRampOn And list(n).sRampOff = curItem.sRampOff) Then
                             lItem = 1
                         End If
@@ -707,7 +707,7 @@ Module Result
                 curItem.lCorrect = CInt(Val(ItemList.Item(i, "CORRECT")))
                 lItem = 0
                 If lNr > 0 Then
-                    For n = 0 To UBound(list)
+                    For n = 0 To lNr - 1
                         ' The pulse period is absent from this key.
                         If (list(n).lTrapLength = curItem.lTrapLength And list(n).sITDfs = curItem.sITDfs And list(n).sITDenv = curItem.sITDenv And list(n).sJI = curItem.sJI And list(n).lTrapNr = curItem.lTrapNr And list(n).sTrapInterval = curItem.sTrapInterval And list(n).sRampOn = curItem.sRampOn And list(n).sRampOff = curItem.sRampOff) Then
                             lItem = 1

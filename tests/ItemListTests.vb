@@ -87,7 +87,12 @@ Public Class ItemListTests
             {"Left Channel: Signal not specified for electrode 2", Sub() glElectrodeL = 2},
             {"ITDfs (=400) must not exceed Offset Right / 2 (=300).", Sub() glOffsetR = 600},
             {"Amplitude Left (=6) must not exceed MCL (=0).", Sub() gvarExp(2).szValue = "0;-6;-12;6;-24"},
-            {"Number of Pulse Periods must match the number of Jitter Intervals", Sub() glExpType = 3}}
+            {"Number of Pulse Periods must match the number of Jitter Intervals", Sub() glExpType = 3},
+            {"Number of Amplitudes Left must not be less than the number of Pulse Periods", Sub() gvarExp(2).szValue = "0"},
+            {"Number of Amplitudes Right must not be less than the number of bandwidths", Sub()
+                                                                                            glExpType = 4
+                                                                                            gvarExp(3).szValue = "0"
+                                                                                        End Sub}}
         For Each c As KeyValuePair(Of String, Action) In cases
             Ui.Start()
             CreateItemList()

@@ -71,6 +71,11 @@ Public Class ResultTests
         Dim frm As frmResult = Ui.ShowResult(0)
         Assert.Equal(1, frm.ResultList.ItemCount)
         Assert.Equal("1;125;20000;100;100;3;2;66.67", Row(frm, 0))
+        ' A row with empty parameter cells groups under 0 for them, apart from the others.
+        ItemList.ItemCount = 5
+        ItemList.Item(4, "CORRECT") = "1"
+        frm = Ui.ShowResult(0)
+        Assert.Equal("2;0;0;0;0;1;1;100", Row(frm, 1))
         ' Lateralization: ITDs take the sign of the channel, Median of an even count
         Answered(2, "1", "2", "3", "4")
         ItemList.ItemCount = 8

@@ -80,7 +80,26 @@ Public Class StimulusTests
         File.WriteAllText(StimFile(szFile, ""), "")
         CreateAllStimuli()
         Assert.StartsWith("CreateStimulus: ", Ui.Messages.Single())
+        ' MATLAB's error in the first jitter command is the one that reaches the user
+        Ui.Start(Ui.SmallAnd("Jitter Interval=100", "[Settings]", "ExpType=1"))
+        Dim fiMatlab As Reflection.FieldInfo = GetType(STIM).GetField("mMatlab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        fiMatlab.SetValue(Nothing, New JitterFails)
+        Try
+            CreateAllStimuli()
+        Finally
+            fiMatlab.SetValue(Nothing, Nothing)
+        End Try
+        Assert.Equal("??? Undefined function 'ItdSyncJitter'", Ui.Messages.Single())
     End Sub
+
+    ' MATLAB's stand-in, but with no ItdSyncJitter.
+    Public Class JitterFails
+        Private mMatlab As New MLApp
+        Public Function Execute(ByVal szCommand As String) As String
+            If szCommand.StartsWith("PPvecL=") Then Return "??? Undefined function 'ItdSyncJitter'"
+            Return mMatlab.Execute(szCommand)
+        End Function
+    End Class
 
     <Fact> Public Sub FileNames_FollowTheirForms()
         Assert.Equal("stim_PP20000Fs100Env100Len125Amp-6T#1TI80ROn50ROff50_0", Create.CreateStimFileName(0, 100.4, 99.6, 20000, 125, -6, 80, 1, 50, 50))
