@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 6: Experiment > Show Experiment Screen and Start Experiment, with the subject's screen.
+' Experiment > Show Experiment Screen and Start Experiment, with the subject's screen.
 Public Class ExperimentTests
     ' Starts the experiment at lRow; the steps play the subject.
     Private Sub RunExperiment(ByVal lRow As Integer, ByVal ParamArray steps() As Func(Of Boolean))

@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 2: the start and Item List > Create Item List.
+' The start and Item List > Create Item List.
 Public Class ItemListTests
     Private Sub CreateItemList()
         Ui.Click(Ui.Main.mnuCreateItemList)

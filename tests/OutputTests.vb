@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 5: Experiment > Connect / Disconnect, Item List > Stimulate Selected Item / Stimulate All Items.
+' Experiment > Connect / Disconnect, Item List > Stimulate Selected Item / Stimulate All Items.
 Public Class OutputTests
     Private Sub Prepare()
         Ui.Click(Ui.Main.mnuCreateItemList, Ui.Main.mnuConnect)

@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 7: the Results menu.
+' The Results menu.
 Public Class ResultTests
     ' Four items, ITD 100 and 200 on channel 0 and 1, with the given CORRECT values.
     Private Function Answered(ByVal lType As Integer, ByVal ParamArray szCorrect() As String) As String

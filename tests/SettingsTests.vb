@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 3: File > Settings...
+' File > Settings...
 Public Class SettingsTests
     ' Opens the dialog and runs the steps in it.
     Private Sub InDialog(ByVal ParamArray steps() As Func(Of Boolean))

@@ -1,6 +1,6 @@
 Option Strict Off
 
-' Issue 4: Item List > Create All Stimuli, through MATLAB's stand-in.
+' Item List > Create All Stimuli, through MATLAB's stand-in.
 Public Class StimulusTests
     Private Sub CreateAllStimuli()
         Ui.Click(Ui.Main.mnuCreateItemList, Ui.Main.mnuCreateAllStimuli)
