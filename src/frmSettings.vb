@@ -135,7 +135,7 @@ Public Class frmSettings
     End Function
 
     Private Function CellText(ByVal lRow As Integer) As String
-        Return Trim(CStr(dgvSettings.Rows(lRow).Cells(1).Value & ""))
+        Return Trim(dgvSettings.Rows(lRow).Cells(1).Value & "")
     End Function
 
     Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdOK.Click
